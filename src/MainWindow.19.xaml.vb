@@ -107,8 +107,8 @@ Partial Public Class MainWindow
                 End If
 
 
-                Me.wbrBerichtbody_Archief_Explorer.Visibility = Visibility.Collapsed
-                Me.wbrBerichtbody_Archief.Visibility = Visibility.Collapsed
+                Me.wbrBerichtbody_Start_Explorer.Visibility = Visibility.Collapsed
+                Me.wbrBerichtbody_Start.Visibility = Visibility.Collapsed
 
                 If .BodyHTML IsNot Nothing Then
                     strBerichtBody_Html = .BodyHTML
@@ -386,12 +386,6 @@ Partial Public Class MainWindow
         IO.File.WriteAllText(strPath, strHtml, System.Text.Encoding.UTF8)
         Return strPath
     End Function
-
-    Private Enum RibbonNames
-        RibbonName_Start = 0
-        RibbonName_Archief = 1
-        RibbonName_Verwijderd = 2
-    End Enum
 
     Private Delegate Sub UpdateProgressBarDelegate(dp As System.Windows.DependencyProperty, value As Object)
 

@@ -325,7 +325,7 @@ Partial Public Class MainWindow
                                     Catch ex As Exception
                                     End Try
 
-                                Catch ex As Data.OleDb.OleDbException
+                                Catch ex As OleDbException
                                     status = ex.Message & Environment.NewLine &
                                         Environment.NewLine &
                                         "Het bestand '" & fileName & "' is niet automatisch opgeslagen in de database."
@@ -491,7 +491,7 @@ Partial Public Class MainWindow
 
                                                                     aantal_Bijgevoegd += 1
 
-                                                                Catch ex As Data.OleDb.OleDbException
+                                                                Catch ex As OleDbException
                                                                     status = ex.Message & Environment.NewLine &
                                                                         Environment.NewLine &
                                                                         "Het bestand '" & fileName & "' is niet automatisch opgeslagen in de database."

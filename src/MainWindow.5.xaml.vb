@@ -390,7 +390,6 @@ Partial Public Class MainWindow
                 End If
 
             Catch inner As Exception
-            Finally
                 GetDefaultBrowser = sError
             End Try
 

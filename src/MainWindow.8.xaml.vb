@@ -40,8 +40,8 @@ Partial Public Class MainWindow
 
             Dim sFilter As String = Nothing
 
-            If CurrentOperator <> OperatorNat.None Then
-                Dim Beh As Behandelaar = cboOperators_Archief.SelectedValue
+            If CurrentOperator <> ENUM_Operator.Value_None Then
+                Dim Beh As Behandelaar = cboOperators_Delete.SelectedValue
 
                 If Beh IsNot Nothing Then
                     ' The pattern matches any .txt name that contains the provider's ZorgMail

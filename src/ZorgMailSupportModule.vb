@@ -31,6 +31,13 @@ Module ZorgMailSupportModule
 
     Private _CurrentBehandelaar As Request.Behandelaar
 
+    ''' <summary>
+    ''' CurrentOperator 0 is the administrator session: no operator chosen, all operators listed.
+    ''' </summary>
+    Friend Enum ENUM_Operator
+        Value_None = 0
+    End Enum
+
     Public con As OleDbConnection = Nothing
 
     Private m_strConnection As String = String.Empty
@@ -130,8 +137,8 @@ Module ZorgMailSupportModule
                     If My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "ZorgMail").GetValue("Sort_Direction_Delete") IsNot Nothing Then
                         Sort_Direction_Delete = My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "ZorgMail").GetValue("Sort_Direction_Delete").ToString
                     End If
-                    If My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "ZorgMail").GetValue("Sort_PropertyName_Delete_Test") IsNot Nothing Then
-                        Sort_PropertyName_Delete = My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "ZorgMail").GetValue("Sort_PropertyName_Delete_Test").ToString
+                    If My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "ZorgMail").GetValue("Sort_PropertyName_Delete") IsNot Nothing Then
+                        Sort_PropertyName_Delete = My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "ZorgMail").GetValue("Sort_PropertyName_Delete").ToString
                     End If
                 Else
                     If My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "ZorgMail").GetValue("CheckedFromDate_Archief_Test") IsNot Nothing Then
