@@ -543,6 +543,70 @@ Partial Public Class MainWindow
 
 #Region "PatientGeblokkeerd"
     ''' <summary>
+    ''' Fills CurrentPatienten_Geblokkeerd with the patients matching strWhere, a condition over
+    ''' Patient and its debtor (alias Debtor) that may end in ORDER BY, and shows them in
+    ''' datagridPatienten. The declarant is no filter: a patient belongs to the whole practice.
+    ''' At start the first patient is selected, which shows it through the grid's SelectionChanged.
+    ''' </summary>
+    Private Sub ShowPatients_Geblokkeerd(ByVal bNextInstance As Boolean, ByVal strWhere As String, ByVal iDeclarant As Integer)
+        Dim lstPatienten As New List(Of Request.Patient_Geblokkeerd)
+        Try
+            If con Is Nothing Then
+                con = New OleDb.OleDbConnection(CurrentConnection)
+            End If
+            If (con.State And ConnectionState.Open) = 0 Then
+                con.Open()
+            End If
+
+            Dim strSql As String = "SELECT Patient.Patient_ID, Patient.Card_Number, Patient.Initials, Patient.LastName, Patient.Gender, Patient.BirthDate, "
+            strSql &= "Patient.Address, Patient.PostalCode, Patient.City, Patient.Invoice_Sofi_Number "
+            strSql &= "FROM Patient, Patient AS Debtor WHERE " & strWhere
+
+            Using objCommand As New OleDb.OleDbCommand(strSql, con), objReader As OleDb.OleDbDataReader = objCommand.ExecuteReader()
+                While objReader.Read()
+                    Dim objPatient As New Request.Patient_Geblokkeerd With {
+                        .Patient_ID = CInt(objReader("Patient_ID")),
+                        .Card_Number = objReader("Card_Number").ToString.Trim,
+                        .Initials = objReader("Initials").ToString.Trim,
+                        .LastName = PlacePreFixInFront(objReader("LastName").ToString),
+                        .Gender = objReader("Gender").ToString.Trim,
+                        .Address = objReader("Address").ToString.Trim,
+                        .PostalCode = objReader("PostalCode").ToString.Trim,
+                        .City = objReader("City").ToString.Trim,
+                        .BSN = objReader("Invoice_Sofi_Number").ToString.Trim}
+                    With objPatient
+                        If Not IsDBNull(objReader("BirthDate")) Then .Birthdate = Format(CDate(objReader("BirthDate")), "dd-MM-yyyy")
+                        .Geslacht = .Gender.ToUpper
+                        .MeldaVikNr = .Patient_ID.ToString
+                        .PatientNummer = .MeldaVikNr
+                        .Aanschrijfnaam = .LastName
+                        .TabCaption = Trim(.Initials & " " & .LastName)
+                        .PatientNummerEnBsn = "Patiëntnummer " & .MeldaVikNr & If(.BSN <> "", ", BSN " & .BSN, "")
+                        .PhotoPath = GetCurrentPath_Photos & .MeldaVikNr & ".jpg"
+                        If Not File.Exists(.PhotoPath) Then .PhotoPath = ""
+                    End With
+                    lstPatienten.Add(objPatient)
+                End While
+            End Using
+
+        Catch ex As Exception
+            txtPatientStatus.Text = "Patiënten opvragen niet gelukt: " & ex.Message
+        End Try
+
+        CurrentPatienten_Geblokkeerd = lstPatienten
+        datagridPatienten.ItemsSource = lstPatienten
+        If lstPatienten.Count > 0 Then
+            txtPatientStatus.Visibility = Visibility.Hidden
+            datagridPatienten.Visibility = Visibility.Visible
+            If m_bIsLoading Then datagridPatienten.SelectedIndex = 0
+        Else
+            datagridPatienten.Visibility = Visibility.Hidden
+            txtPatientStatus.Visibility = Visibility.Visible
+            If txtPatientStatus.Text = "" Then txtPatientStatus.Text = "Er zijn geen patiënten gevonden."
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Shows the selected blocked patient. Details appear only when exactly one row is selected. No
     ''' list, or zero or several selected rows, show a placeholder with the family image.
     ''' </summary>
