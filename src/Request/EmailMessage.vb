@@ -61,8 +61,6 @@ Public Class EmailMessage
                 Priority = MailPriority.Low
             End If
 
-            If blnHeadersOnly Then Return True
-
             Body = If(objMessage.TextBody, String.Empty)
             BodyHTML = objMessage.HtmlBody
 
