@@ -308,7 +308,7 @@ Partial Public Class MainWindow
         imgAttachment_Archief.Visibility = Visibility.Hidden
         datagridAttachments_Archief.Visibility = Visibility.Hidden
 
-        imgNotDelivered_Start.Visibility = Visibility.Hidden
+        imgNotDelivered_Archief.Visibility = Visibility.Hidden
     End Sub
 
     Private Sub SetMailItem_InVisible_Delete()

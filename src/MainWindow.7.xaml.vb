@@ -196,7 +196,7 @@ Partial Public Class MainWindow
                 Dim item As Behandelaar = cboOperators_Archief.SelectedValue
 
                 If Not item Is Nothing Then
-                    strZoekPatroon = "*" & item.ZorgMail & "*.txt"
+                    strZoekPatroon = "*" & FilteredFileName(item.ZorgMail, False) & "*.txt"
                 Else
                     ' This text doubles as a marker that is checked when the list comes back
                     ' empty; change both places together.

@@ -46,7 +46,7 @@ Partial Public Class MainWindow
                 If Beh IsNot Nothing Then
                     ' The pattern matches any .txt name that contains the provider's ZorgMail
                     ' value anywhere.
-                    sFilter = "*" & Beh.ZorgMail & "*.txt"
+                    sFilter = "*" & FilteredFileName(Beh.ZorgMail, False) & "*.txt"
                 Else
                     ' This sentinel is passed as the search pattern and is compared again further
                     ' down to choose the "no permission" text. Keep both strings identical.

@@ -574,11 +574,11 @@ Partial Public Class MainWindow
                                 strSql &= "(Patient.PostalCode = '" & Replace(strTab_Gepatient_PC, "'", "''") & "')"
                             Else
                                 'Give posibilty to search for 3450 and 3450 PJ
-                                strSql &= "(Patient.PostalCode LIKE '" & Replace(strTab_Gepatient_PC, "'", "''") & "%')"
+                                strSql &= "((Patient.PostalCode LIKE '" & Replace(strTab_Gepatient_PC, "'", "''") & "%')"
                                 strSql &= " OR "
                                 'Add space
                                 strTab_Gepatient_PC = Mid(strTab_Gepatient_PC, 1, 4) & " " & Mid(strTab_Gepatient_PC, 5)
-                                strSql &= "(Patient.PostalCode LIKE '" & Replace(strTab_Gepatient_PC, "'", "''") & "%')"
+                                strSql &= "(Patient.PostalCode LIKE '" & Replace(strTab_Gepatient_PC, "'", "''") & "%'))"
                             End If
 
                             'Paste Patient.Debtor = Debtor.Patient_ID for correct sorting (When Left Join is there (not Inner Join)
