@@ -89,6 +89,8 @@ Partial Public Class MainWindow
             CurrentOperator = behandelaar.Operator_ID
 
         End If
+        ' Hiding the login fields raises no TextChanged, so the connect controls are set here.
+        SetVerbindingMakenEnabled()
 
     End Sub
     ''' <summary>
@@ -293,6 +295,12 @@ Partial Public Class MainWindow
                             End If
                         End If
                     End If
+                    ' At QUIT the server removes the message and numbers the ones after it anew.
+                    For Each oBericht As Request.Bericht In CurrentBerichten_Start
+                        If oBericht.BerichtNummer > CInt(crBerichtNummer) Then
+                            oBericht.BerichtNummer = oBericht.BerichtNummer - 1
+                        End If
+                    Next
                 End If
                 Return True
             Else

@@ -159,6 +159,10 @@ Partial Public Class MainWindow
                     Exit Do
                 End If
                 If strResult <> "." Then
+                    ' The server put one extra "." before every line that begins with ".".
+                    If strResult.StartsWith(".") Then
+                        strResult = strResult.Substring(1)
+                    End If
                     sbContents.AppendLine(strResult)
                 Else
                     Exit Do
@@ -181,13 +185,16 @@ Partial Public Class MainWindow
             strStatus = strStatus & "- Mailserver niet ingevuld." & System.Environment.NewLine
         End If
 
-        If txtGebruikersNaam.Text.Trim() = "" Then
+        ' As in InlezenMail_Provider, the operator chosen in cboOperators_Start supplies the
+        ' user name (ZorgMail) and the password (Hosted_Mail_Key) when the fields are empty.
+        Dim oBehandelaar = DirectCast(Me.cboOperators_Start.SelectedValue, Request.Behandelaar)
+        If txtGebruikersNaam.Text.Trim() = "" AndAlso (oBehandelaar Is Nothing OrElse Trim(oBehandelaar.ZorgMail) = "") Then
             strStatus = strStatus & "- Gebruikersnaam niet ingevuld." & System.Environment.NewLine
         End If
 
-        ' The password counts as filled when either the text box or the password box holds
+        ' The password counts as filled when the text box, the password box or the operator's key holds
         ' non-blank text.
-        If txtWachtwoord.Text.Trim() = "" AndAlso passwordBoxWachtwoord.Password.Trim() = "" Then
+        If txtWachtwoord.Text.Trim() = "" AndAlso passwordBoxWachtwoord.Password.Trim() = "" AndAlso (oBehandelaar Is Nothing OrElse Trim(oBehandelaar.Hosted_Mail_Key) = "") Then
             strStatus = strStatus & "- Wachtwoord niet ingevuld." & System.Environment.NewLine
         End If
         If strStatus.Trim() <> "" Then

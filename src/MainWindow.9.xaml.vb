@@ -40,9 +40,9 @@ Partial Public Class MainWindow
             ' Lets the status label and progress bar paint before the blocking connect call.
             DoEvents()
 
-            ' The operator is only read when a credential field is empty. If nothing is selected,
+            ' The Start tab's operator is only read when a credential field is empty. If nothing is selected,
             ' that read throws and the Catch shows the message.
-            Dim oBehandelaar = DirectCast(Me.cboOperators_Archief.SelectedValue, Request.Behandelaar)
+            Dim oBehandelaar = DirectCast(Me.cboOperators_Start.SelectedValue, Request.Behandelaar)
             Dim strMailServer As String = txtMailServer.Text
             Dim strGebruikersNaam As String = String.Empty
             Dim strWachtwoord As String = String.Empty
