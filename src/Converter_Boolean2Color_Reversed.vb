@@ -10,9 +10,9 @@ Public Class Converter_Boolean2Color_Reversed
     Public Property DefaultColor As System.Windows.Media.Brush
 
     Public Function Convert(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
-        ' CBool(Nothing) is False and returns DefaultColor. A value that cannot convert, such as
-        ' "abc", throws InvalidCastException. True returns HighlightColor.
-        If CBool(value) Then
+        ' CBool(Nothing) is False. A value that cannot convert, such as "abc", throws
+        ' InvalidCastException. A value equal to ValueToHighlight returns HighlightColor.
+        If CBool(value) = Me.ValueToHighlight Then
             Return Me.HighlightColor
             Else
             Return Me.DefaultColor

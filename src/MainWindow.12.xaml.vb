@@ -62,11 +62,9 @@ Partial Public Class MainWindow
 
                         If Not bIsInline Then
                             Dim strFilePath As String = GetTempFilePath(tempDirectory.FullName, attachment.FileName)
-                            ' An existing file with the same name is kept and opened as it is, not
-                            ' overwritten with this attachment.
-                            If Dir(strFilePath, FileAttribute.Normal) = "" Then
-                                attachment.SaveToFile(strFilePath)
-                            End If
+                            ' An existing file with the same name is overwritten with this
+                            ' attachment.
+                            attachment.SaveToFile(strFilePath)
                             Try
                                 ' Reading the folder back confirms the save. Each match is opened
                                 ' with its associated program through Process.Start.
@@ -103,9 +101,7 @@ Partial Public Class MainWindow
                 ' The same separator rule for CurrentPath_ZorgMail applies here as for the message
                 ' attachments.
                 Dim strFilePath As String = GetTempFilePath(Directory.CreateDirectory(CurrentPath_ZorgMail + "TempFiles\").FullName, selectedAttachment.FileName)
-                If Dir(strFilePath, FileAttribute.Normal) = "" Then
-                    selectedAttachment.SaveToFile(strFilePath)
-                End If
+                selectedAttachment.SaveToFile(strFilePath)
                 Try
                     Dim strFiles() As String = Directory.GetFiles(CurrentPath_ZorgMail + "TempFiles\", Path.GetFileName(strFilePath))
                     If strFiles.Length = 0 Then
@@ -468,7 +464,7 @@ Partial Public Class MainWindow
                                         Else
                                             DatePicker_Archief_From_DateValidationError(sender, errorArgs)
                                         End If
-                                        Exit For
+                                        Exit Sub
                                     End If
                                 End If
                             Next i

@@ -134,8 +134,8 @@ Partial Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' Depth-first search for a descendant of type T with the given name. Children that are not of
-    ''' type T are searched deeper with the same name. It returns Nothing when there is no match or
+    ''' Depth-first search for a descendant of type T with the given name. Children that do not
+    ''' match are searched deeper with the same name. It returns Nothing when there is no match or
     ''' when any exception occurs.
     ''' </summary>
     Private Function FindVisualChildByName(Of T As DependencyObject)(ByVal obj As DependencyObject, ByVal Name As String) As T
@@ -143,10 +143,10 @@ Partial Public Class MainWindow
             For i As Integer = 0 To VisualTreeHelper.GetChildrenCount(obj) - 1
                 Dim child As DependencyObject = VisualTreeHelper.GetChild(obj, i)
                 If child IsNot Nothing AndAlso TypeOf child Is T Then
-                    If (DirectCast(child, Image).Name = Name) Then
+                    If (CStr(child.GetValue(FrameworkElement.NameProperty)) = Name) Then
                         Return DirectCast(child, T)
                     Else
-                        Dim childOfChild = FindVisualChild(Of T)(child)
+                        Dim childOfChild = FindVisualChildByName(Of T)(child, Name)
                         If childOfChild IsNot Nothing Then
                             Return childOfChild
                         End If

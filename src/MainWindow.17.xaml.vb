@@ -142,7 +142,10 @@ Partial Public Class MainWindow
                             Dim webView2EnvironmentDirectory As DirectoryInfo = Nothing
                             webView2EnvironmentDirectory = System.IO.Directory.CreateDirectory(UserProfile_AppData_Directory_Temp)
                             Dim Environment2 As Microsoft.Web.WebView2.Core.CoreWebView2Environment = Await Microsoft.Web.WebView2.Core.CoreWebView2Environment.CreateAsync(Nothing, webView2EnvironmentDirectory.FullName)
-                            Await Me.wbrBerichtbody_Archief.EnsureCoreWebView2Async(Environment2)
+                            ' A control that is already initialised keeps its environment.
+                            Await Me.wbrBerichtbody_Archief.EnsureCoreWebView2Async(If(Me.wbrBerichtbody_Archief.CoreWebView2 Is Nothing, Environment2, Nothing))
+                            ' A newer selection made while this one waited takes over the display.
+                            If Me.datagridBerichten_Archief.SelectedItem IsNot selectedBericht Then Exit Sub
 
                             Me.textBlockBrowser_Archief.Text = "Browser Edge"
 
@@ -160,7 +163,8 @@ Partial Public Class MainWindow
                                 Dim webView2EnvironmentDirectory_2 As DirectoryInfo = Nothing
                                 webView2EnvironmentDirectory_2 = System.IO.Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "MeldaVik\Database Test\Temp\"))
                                 Dim Environment22 As Microsoft.Web.WebView2.Core.CoreWebView2Environment = Await Microsoft.Web.WebView2.Core.CoreWebView2Environment.CreateAsync(Nothing, webView2EnvironmentDirectory_2.FullName)
-                                Await Me.wbrBerichtbody_Archief.EnsureCoreWebView2Async(Environment22)
+                                Await Me.wbrBerichtbody_Archief.EnsureCoreWebView2Async(If(Me.wbrBerichtbody_Archief.CoreWebView2 Is Nothing, Environment22, Nothing))
+                                If Me.datagridBerichten_Archief.SelectedItem IsNot selectedBericht Then Exit Sub
 
                                 Me.textBlockBrowser_Archief.Text = "Browser Edge 2"
 
@@ -256,7 +260,9 @@ Partial Public Class MainWindow
                                         Me.txtBerichtBody_Archief.Visibility = Visibility.Hidden
                                         Me.wbrBerichtbody_Archief.Visibility = Visibility.Visible
 
-                                        MyAttachments.Add(NewMailAttachment)
+                                        For Each Attachment In AttachmentsTotal.Except(MyAttachments).ToList()
+                                            MyAttachments.Add(Attachment)
+                                        Next
                                         If AttachmentName <> String.Empty Then
                                             Me.textBlockBrowser_Archief.Text = "Edge als fall back browser voor" & Environment.NewLine & "- " & AttachmentName & Environment.NewLine & "Het bestand staat rechtsonder"
                                             Me.textBlockBrowser_Archief.Foreground = New SolidColorBrush(Colors.Red)

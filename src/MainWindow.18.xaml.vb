@@ -155,7 +155,10 @@ Partial Public Class MainWindow
                         userProfile = System.IO.Directory.CreateDirectory(UserProfile_AppData_Directory_Temp)
 
                         Dim environment = Await CoreWebView2Environment.CreateAsync(Nothing, userProfile.FullName)
-                        Await wbrBerichtbody_Delete.EnsureCoreWebView2Async(environment)
+                        '' Een al geinitialiseerde control houdt zijn omgeving
+                        Await wbrBerichtbody_Delete.EnsureCoreWebView2Async(If(wbrBerichtbody_Delete.CoreWebView2 Is Nothing, environment, Nothing))
+                        '' Een nieuwere selectie tijdens het wachten neemt de weergave over
+                        If datagridBerichten_Delete.SelectedItem IsNot MyBericht Then Exit Sub
 
                         textBlockBrowser_Delete.Text = "Browser Edge"
 
@@ -180,7 +183,8 @@ Partial Public Class MainWindow
                                 System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData), "MeldaVik\Database Test\Temp\"))
 
                             Dim environment = Await CoreWebView2Environment.CreateAsync(Nothing, userProfile.FullName)
-                            Await wbrBerichtbody_Delete.EnsureCoreWebView2Async(environment)
+                            Await wbrBerichtbody_Delete.EnsureCoreWebView2Async(If(wbrBerichtbody_Delete.CoreWebView2 Is Nothing, environment, Nothing))
+                            If datagridBerichten_Delete.SelectedItem IsNot MyBericht Then Exit Sub
 
                             textBlockBrowser_Delete.Text = "Browser Edge 2"
 
@@ -317,7 +321,9 @@ Partial Public Class MainWindow
                                     txtBerichtBody_Delete.Visibility = Visibility.Hidden
                                     wbrBerichtbody_Delete.Visibility = Visibility.Visible
 
-                                    AttachmentList.Add(inlineAttachmentExists)
+                                    For Each attachment In InlineList.Except(AttachmentList).ToList()
+                                        AttachmentList.Add(attachment)
+                                    Next
 
                                     If strFileNameForInline <> String.Empty Then
                                         textBlockBrowser_Delete.Text = "Edge als fall back browser voor" & Environment.NewLine & "- " & strFileNameForInline & Environment.NewLine & "Het bestand staat rechtsonder"

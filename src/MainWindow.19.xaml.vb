@@ -164,7 +164,10 @@ Partial Public Class MainWindow
                         oDirUser = IO.Directory.CreateDirectory(UserProfile_AppData_Directory_Temp)
 
                         Dim environment As CoreWebView2Environment = Await CoreWebView2Environment.CreateAsync(Nothing, oDirUser.FullName, Nothing)
-                        Await Me.wbrBerichtbody_Start.EnsureCoreWebView2Async(environment)
+                        'Een al geinitialiseerde control houdt zijn omgeving
+                        Await Me.wbrBerichtbody_Start.EnsureCoreWebView2Async(If(Me.wbrBerichtbody_Start.CoreWebView2 Is Nothing, environment, Nothing))
+                        'Een nieuwere selectie tijdens het wachten neemt de weergave over
+                        If Me.datagridBerichten_Start.SelectedItem IsNot objBerichtItem Then Exit Sub
                         Me.textBlockBrowser_Start.Text = "Browser Edge"
                         Me.imgStatusbar_BrowserStatus_Start.Visibility = Visibility.Visible
 
@@ -174,6 +177,7 @@ Partial Public Class MainWindow
                     End Try
 
                     If bBrowserErrors = True Then
+                        bBrowserErrors = False
                         Try
                             Dim oDirApplication As IO.DirectoryInfo = Nothing
                             Dim strUserProfile_AppData_Directory As String = System.IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData),
@@ -182,7 +186,8 @@ Partial Public Class MainWindow
                             oDirApplication = IO.Directory.CreateDirectory(strUserProfile_AppData_Directory)
 
                             Dim environment2 As CoreWebView2Environment = Await CoreWebView2Environment.CreateAsync(Nothing, oDirApplication.FullName, Nothing)
-                            Await Me.wbrBerichtbody_Start.EnsureCoreWebView2Async(environment2)
+                            Await Me.wbrBerichtbody_Start.EnsureCoreWebView2Async(If(Me.wbrBerichtbody_Start.CoreWebView2 Is Nothing, environment2, Nothing))
+                            If Me.datagridBerichten_Start.SelectedItem IsNot objBerichtItem Then Exit Sub
                             Me.textBlockBrowser_Start.Text = "Browser Edge 2"
                             Me.imgStatusbar_BrowserStatus_Start.Visibility = Visibility.Visible
 
@@ -273,8 +278,10 @@ Partial Public Class MainWindow
                                     Me.wbrBerichtbody_Start.Visibility = Visibility.Visible
 
                                     If attachmentInRichTextBody IsNot Nothing Then
-                                        'Zodat het bestand aangeklikt kan worden
-                                        objListAttachments.Add(attachmentInRichTextBody)
+                                        'Zodat de bestanden aangeklikt kunnen worden
+                                        For Each Item As MailAttachment In lstTempAttachments.Except(objListAttachments).ToList()
+                                            objListAttachments.Add(Item)
+                                        Next
                                     End If
 
                                     If strFileName <> String.Empty Then

@@ -560,7 +560,7 @@ Partial Public Class MainWindow
 						End Try
 					End If
 				Catch ex As Exception
-
+					MsgBox(ex.Message, MsgBoxStyle.Information, "MeldaVik")
 				End Try
 			Next
 

@@ -40,7 +40,7 @@ Partial Public Class MainWindow
             view_Arc = CollectionViewSource.GetDefaultView(CurrentBerichten_Archief)
             Dim sorts_Art As SortDescriptionCollection = view_Arc.SortDescriptions
 
-            For Each ZorgMailBericht As SyteNo.Request.Bericht In datagridBerichten_Delete.SelectedItems
+            For Each ZorgMailBericht As SyteNo.Request.Bericht In datagridBerichten_Delete.SelectedItems.Cast(Of SyteNo.Request.Bericht)().ToList()
                 Try
 
                     ' check path for de Raw mail object
@@ -120,6 +120,7 @@ Partial Public Class MainWindow
                         End Try
                     End If
                 Catch ex As Exception
+                    MsgBox(ex.Message, MsgBoxStyle.Information, "MeldaVik")
                 End Try
             Next
 
@@ -194,7 +195,7 @@ Partial Public Class MainWindow
                     ' summarised in one line.
                     If aantal > 19 Then
                         MyMessage += System.Environment.NewLine
-                        MyMessage += String.Format("En nog {0} andere e-mails.", (datagridBerichten_Delete.SelectedItems.Count - aantal).ToString)
+                        MyMessage += String.Format("En nog {0} andere e-mails.", (datagridBerichten_Delete.SelectedItems.Count - aantal + 1).ToString)
                         MyMessage += System.Environment.NewLine
                         Exit For
                     End If
@@ -214,7 +215,7 @@ Partial Public Class MainWindow
                 If DeleteResult = MessageBoxResult.Yes Then
 
                     'delete
-                    For Each ZorgMailBericht As SyteNo.Request.Bericht In datagridBerichten_Delete.SelectedItems
+                    For Each ZorgMailBericht As SyteNo.Request.Bericht In datagridBerichten_Delete.SelectedItems.Cast(Of SyteNo.Request.Bericht)().ToList()
 
                         Try
                             ' check path for de Raw mail object
@@ -233,6 +234,7 @@ Partial Public Class MainWindow
                             End If
 
                         Catch ex As Exception
+                            MsgBox(ex.Message, MsgBoxStyle.Information, "MeldaVik")
                         End Try
                     Next
 
@@ -328,7 +330,7 @@ Partial Public Class MainWindow
                     ' into it.
                     System.IO.Directory.CreateDirectory(CurrentPath_ZorgMail & "Archief")
 
-                    For Each ZorgMailBericht As SyteNo.Request.Bericht In datagridBerichten_Start.SelectedItems
+                    For Each ZorgMailBericht As SyteNo.Request.Bericht In datagridBerichten_Start.SelectedItems.Cast(Of SyteNo.Request.Bericht)().ToList()
 
                         Dim RawDataBody As String = ZorgMailBericht.Mail_Raw
                         Dim fname_Raw_New As String = String.Empty

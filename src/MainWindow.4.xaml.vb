@@ -45,7 +45,7 @@ Partial Public Class MainWindow
                     ' "box@host" gives "box".
                     Dim idx As Integer = from.IndexOf("<")
                     If idx > -1 Then
-                        from = Trim(from.Substring(0, idx - 1))
+                        from = Trim(from.Substring(0, idx))
                     Else
                         idx = from.IndexOf("@")
                         If idx > -1 Then
@@ -122,7 +122,7 @@ Partial Public Class MainWindow
                             from = mailBericht.Van
                             idx = from.IndexOf("<")
                             If idx > -1 Then
-                                from = Trim(from.Substring(0, idx - 1))
+                                from = Trim(from.Substring(0, idx))
                             Else
                                 idx = from.IndexOf("@")
                                 If idx > -1 Then
@@ -236,8 +236,8 @@ Partial Public Class MainWindow
                                     Try
 
                                         ' The treatment and item rows are only written after the
-                                        ' Letters row. A failure in this block shows no message
-                                        ' and leaves the letter registered and counted. The new
+                                        ' Letters row. A failure in this block is shown and
+                                        ' leaves the letter registered and counted. The new
                                         ' Treatment_ID is the highest existing one plus one, so
                                         ' 4711 gives 4712, and the Item row below reuses it.
                                         strSQL = "Select MAX(Treatment_ID) As LastTreatment "
@@ -254,8 +254,10 @@ Partial Public Class MainWindow
                                         If (CommandTreatment.Connection.State And ConnectionState.Open) = ConnectionState.Open Then
                                             Dim readId As OleDbDataReader = CommandTreatment.ExecuteReader(CommandBehavior.Default)
 
+                                            ' MAX over an empty table is NULL, which leaves 0,
+                                            ' so the first treatment gets ID 1.
                                             Do While readId.Read()
-                                                treatment_ID = CInt(readId("LastTreatment"))
+                                                If Not IsDBNull(readId("LastTreatment")) Then treatment_ID = CInt(readId("LastTreatment"))
                                             Loop
                                             treatment_ID += 1
                                             readId.Close()
@@ -323,6 +325,7 @@ Partial Public Class MainWindow
                                         cmd3.ExecuteNonQuery()
 
                                     Catch ex As Exception
+                                        MessageBox.Show(ex.Message, ApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
                                     End Try
 
                                 Catch ex As OleDbException
@@ -384,12 +387,9 @@ Partial Public Class MainWindow
                                                     ' TempFiles.
                                                     Dim bijlageNaam As String = Path.GetFileName(bijlage.FileName)
                                                     Dim bijlageFullName As String = diTempFiles.FullName & bijlageNaam
-                                                    ' If a file with this name is already in TempFiles,
-                                                    ' SaveToFile is skipped and that existing file is
-                                                    ' the one moved below.
-                                                    If Dir(bijlageFullName, FileAttribute.Normal) = "" Then
-                                                        bijlage.SaveToFile(bijlageFullName)
-                                                    End If
+                                                    ' A file with this name already in TempFiles is
+                                                    ' overwritten with this attachment.
+                                                    bijlage.SaveToFile(bijlageFullName)
 
                                                     strStep = "Stap 5: " & bijlageFullName
                                                     If Not Dir(bijlageFullName, FileAttribute.Normal) = "" Then
@@ -462,7 +462,7 @@ Partial Public Class MainWindow
                                                                         ' and the check below reports the file as not moved.
                                                                         fullName = diTempFiles.FullName & fileName
                                                                     Loop
-                                                                    fullName = fullName & extensie_bijlage
+                                                                    fullName = diTempFiles.FullName & fileName & extensie_bijlage
                                                                     Try
                                                                         File.Move(bijlageFullName, fullName)
                                                                     Catch ex As Exception
@@ -555,10 +555,10 @@ Partial Public Class MainWindow
                         End If
 
                         ' The summary uses the plural sentence when more than one file was stored
-                        ' in total.
+                        ' in total, and has no such sentence when none was.
                         If (aantal_Bijgevoegd + aantal_Brieven) > 1 Then
                             status = status & String.Format("Na synchroniseren In MeldaVik zijn de {0} bestanden beschikbaar In de tab 'Brieven' van de patiëntenmap.", (aantal_Bijgevoegd + aantal_Brieven).ToString())
-                        Else
+                        ElseIf (aantal_Bijgevoegd + aantal_Brieven) = 1 Then
                             status = status & "Na synchroniseren in MeldaVik is dit bestand beschikbaar in de tab 'Brieven' van de patiëntenmap."
                         End If
 

@@ -31,7 +31,7 @@ Partial Public Class MainWindow
         If strResult Is Nothing Then
             datagridBerichten_Start.IsEnabled = False
         ElseIf strResult.Length > 0 Then
-            If strResult.Length > 3 Then
+            If strResult.Length >= 3 Then
                 If strResult.Length = 3 Then
                     If strResult.Substring(0, 3) = "+OK" Then
                         lblStatusbar_CurrentStatus.Content = "Bepaal berichten akkkoord"
@@ -546,6 +546,9 @@ Partial Public Class MainWindow
                     OperatorDetails = " - geen behandelaar"
 
                 ElseIf IsAdmin Then
+                    ' The rows above set CurrentOperator to their own IDs; the session stays the
+                    ' administrator's.
+                    CurrentOperator = 0
                     CurrentDeclarant = 0
                     strOperatorOpen = "Geopend door administrator"
                     OperatorDetails = " - administrator"

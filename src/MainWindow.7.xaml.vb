@@ -224,11 +224,11 @@ Partial Public Class MainWindow
             If chkDateFrom_Archief.IsChecked Then
                 Try
 
-                    If Not datePicker_Archief_From.DisplayDate.ToLongDateString = "" Then
+                    If datePicker_Archief_From.SelectedDate.HasValue Then
                         ' Month and day are zero-padded so the string is always 8 characters, e.g.
                         ' 5 March 2024 gives "20240305". If an exception occurs, strDateFrom stays
                         ' empty and no date filter is applied.
-                        strDateFrom = datePicker_Archief_From.DisplayDate.Year.ToString & Format(datePicker_Archief_From.DisplayDate.Month, "00") & Format(datePicker_Archief_From.DisplayDate.Day, "00")
+                        strDateFrom = datePicker_Archief_From.SelectedDate.Value.Year.ToString & Format(datePicker_Archief_From.SelectedDate.Value.Month, "00") & Format(datePicker_Archief_From.SelectedDate.Value.Day, "00")
                         txtBerichten_Archief.Text = String.Format("Berichten inlezen vanuit het archief... sorteren op verzenddatum... filteren op datum {0}.", datePicker_Archief_From.Text)
                         Me.DoEvents()
                     End If
@@ -418,8 +418,8 @@ Partial Public Class MainWindow
                     .UpdateLayout()
                     .ScrollIntoView(CurrentBericht)
                     .GridLinesVisibility = DataGridGridLinesVisibility.All
-                    txtBerichten_Start.Text = ""
-                    txtBerichten_Start.Visibility = Windows.Visibility.Hidden
+                    txtBerichten_Archief.Text = ""
+                    txtBerichten_Archief.Visibility = Windows.Visibility.Hidden
 
                 End With
 

@@ -82,10 +82,10 @@ Partial Public Class MainWindow
 
             If chkDateFrom_Deleted.IsChecked Then
                 Try
-                    If datePicker_Delete_From.DisplayDate.ToLongDateString <> "" Then
+                    If datePicker_Delete_From.SelectedDate.HasValue Then
                         ' This builds the same yyyyMMdd form as the file names, so 7 March 2024
                         ' gives "20240307". An empty sVanafDatum means no date filtering.
-                        sVanafDatum = datePicker_Delete_From.DisplayDate.Year.ToString & Format((datePicker_Delete_From.DisplayDate.Month), "00") & Format((datePicker_Delete_From.DisplayDate.Day), "00")
+                        sVanafDatum = datePicker_Delete_From.SelectedDate.Value.Year.ToString & Format((datePicker_Delete_From.SelectedDate.Value.Month), "00") & Format((datePicker_Delete_From.SelectedDate.Value.Day), "00")
                         txtBerichten_Delete.Text = String.Format("Berichten inlezen vanuit het verwijderd... sorteren op verzenddatum... filteren op datum {0}.", datePicker_Delete_From.Text)
                         DoEvents()
                     End If
@@ -264,8 +264,8 @@ Partial Public Class MainWindow
                         .UpdateLayout()
                         .ScrollIntoView(CurrentBericht)
                         .GridLinesVisibility = DataGridGridLinesVisibility.All
-                        txtBerichten_Start.Text = ""
-                        txtBerichten_Start.Visibility = Visibility.Hidden
+                        txtBerichten_Delete.Text = ""
+                        txtBerichten_Delete.Visibility = Visibility.Hidden
                     End With
 
                 End If

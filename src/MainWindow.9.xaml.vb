@@ -463,10 +463,9 @@ Partial Public Class MainWindow
                             Dim blnIsCapitaizedLetter As Boolean = IsCapitalized(strTempSearch)
 
                             If InStr(strTempSearch, ",") <> 0 Then
-                                ' Drops the last comma, the character before it and everything
-                                ' after it. A comma at the very start gives length -1, which
-                                ' throws and ends in the Catch.
-                                Dim iPos As Integer = strTempSearch.LastIndexOf(",") - 1
+                                ' Drops the last comma and everything after it. A comma at the
+                                ' very start leaves an empty text.
+                                Dim iPos As Integer = strTempSearch.LastIndexOf(",")
                                 strTempSearch = strTempSearch.Substring(0, iPos)
                             End If
 

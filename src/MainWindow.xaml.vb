@@ -268,17 +268,17 @@ Partial Public Class MainWindow
                     registryKey.SetValue("CheckedFromDate_Archief", CheckedFromDate_Archief)
                     registryKey.SetValue("CheckedFromDate_Delete", CheckedFromDate_Delete)
                     If CheckedFromDate_Archief = 1 Then
-                        If datePicker_Archief_From.DisplayDate.ToShortDateString() <> "" Then
+                        If datePicker_Archief_From.SelectedDate.HasValue Then
                             ' The date is written with ToShortDateString and read back at
                             ' startup with IsDate and CDate. Both depend on the current
                             ' culture, so the stored text only round-trips under the same
                             ' regional settings.
-                            registryKey.SetValue("DateFrom_Archief", datePicker_Archief_From.DisplayDate.ToShortDateString)
+                            registryKey.SetValue("DateFrom_Archief", datePicker_Archief_From.SelectedDate.Value.ToShortDateString)
                         End If
                     End If
                     If CheckedFromDate_Delete = 1 Then
-                        If datePicker_Delete_From.DisplayDate.ToShortDateString() <> "" Then
-                            registryKey.SetValue("DateFrom_Delete", datePicker_Delete_From.DisplayDate.ToShortDateString)
+                        If datePicker_Delete_From.SelectedDate.HasValue Then
+                            registryKey.SetValue("DateFrom_Delete", datePicker_Delete_From.SelectedDate.Value.ToShortDateString)
                         End If
                     End If
                     registryKey.SetValue("AccessValidation", AccessValidation)
@@ -308,13 +308,13 @@ Partial Public Class MainWindow
                     registryKey.SetValue("CheckedFromDate_Archief_Test", CheckedFromDate_Archief)
                     registryKey.SetValue("CheckedFromDate_Delete_Test", CheckedFromDate_Delete)
                     If CheckedFromDate_Archief = 1 Then
-                        If datePicker_Archief_From.DisplayDate.ToShortDateString() <> "" Then
-                            registryKey.SetValue("DateFrom_Archief_Test", datePicker_Archief_From.DisplayDate.ToShortDateString)
+                        If datePicker_Archief_From.SelectedDate.HasValue Then
+                            registryKey.SetValue("DateFrom_Archief_Test", datePicker_Archief_From.SelectedDate.Value.ToShortDateString)
                         End If
                     End If
                     If CheckedFromDate_Delete = 1 Then
-                        If datePicker_Delete_From.DisplayDate.ToShortDateString() <> "" Then
-                            registryKey.SetValue("DateFrom_Delete_Test", datePicker_Delete_From.DisplayDate.ToShortDateString)
+                        If datePicker_Delete_From.SelectedDate.HasValue Then
+                            registryKey.SetValue("DateFrom_Delete_Test", datePicker_Delete_From.SelectedDate.Value.ToShortDateString)
                         End If
                     End If
                     registryKey.SetValue("AccessValidation_Test", AccessValidation)
@@ -338,6 +338,7 @@ Partial Public Class MainWindow
                         registryKey.SetValue("Sort_PropertyName_Delete_Test", strPropertyName_Deleted)
                     End If
                 End If
+                registryKey.Close()
             End If
 
             Try

@@ -42,7 +42,7 @@ Partial Public Class MainWindow
                     ' written into it.
                     System.IO.Directory.CreateDirectory(CurrentPath_ZorgMail & "Verwijderd")
 
-                    For Each eMailSelectedRow As Bericht In datagridBerichten_Start.SelectedItems
+                    For Each eMailSelectedRow As Bericht In datagridBerichten_Start.SelectedItems.Cast(Of Bericht)().ToList()
                         Dim MailRawText As String = eMailSelectedRow.Mail_Raw
                         Dim FileName As String = String.Empty
                         Dim Full_EMail_FileName As String = String.Empty

@@ -91,18 +91,21 @@ Partial Public Class windowSettings
                     AccessValidation = 1
                     If strChangedValues <> "" Then strChangedValues &= Environment.NewLine
                     strChangedValues &= "- " & txtOption_1.Text.ToString
+                    nChangedValues += 1
                 End If
             ElseIf Option_2.IsChecked Then
                 If AccessValidation <> 2 Then
                     AccessValidation = 2
                     If strChangedValues <> "" Then strChangedValues &= Environment.NewLine
                     strChangedValues &= "- " & txtOption_2.Text.ToString
+                    nChangedValues += 1
                 End If
             Else
                 If AccessValidation <> 0 Then
                     AccessValidation = 0
                     If strChangedValues <> "" Then strChangedValues &= Environment.NewLine
                     strChangedValues &= "- " & txtOption_0.Text.ToString
+                    nChangedValues += 1
                 End If
             End If
 
@@ -116,6 +119,7 @@ Partial Public Class windowSettings
             Else
                 strChangedValues &= "De nieuwe waarden zijn opgeslagen"
             End If
+            MessageBox.Show(strChangedValues, ApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
 
         End If
     End Function

@@ -92,10 +92,14 @@ Namespace My
                     Else
                         s_WindowBeingCreated = New Global.System.Collections.Hashtable
                     End If
-                    ' T is marked before the constructor runs, so a re-entrant read from inside
-                    ' that constructor hits the check above.
+                    ' T is marked while the constructor runs, so a re-entrant read from inside
+                    ' that constructor hits the check above; the mark goes once it returns.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return instance
                 End If
