@@ -33,20 +33,20 @@ Partial Public Class MainWindow
             ' Port 995 is POP3 over implicit TLS, so the TLS handshake must finish before any
             ' protocol text is exchanged.
             mobjTcpClient = New TcpClient(strNaamServer, 995)
-            mobjNetworkStream = New SslStream(mobjTcpClient.GetStream())
+            mobjSslStream = New SslStream(mobjTcpClient.GetStream())
             ' The server name is passed as the target host, so certificate validation checks the
             ' certificate against that name.
-            mobjNetworkStream.AuthenticateAsClient(strNaamServer)
+            mobjSslStream.AuthenticateAsClient(strNaamServer)
             ' VB array bounds are inclusive, so this buffer holds 2049 bytes. The greeting is read
             ' straight from the SslStream before the StreamReader exists, so the reader's first
             ' line is the reply to USER and not the greeting.
             Dim bytesReceived(2048) As [Byte]
             ' Read the greeting from the server and discard it.
-            Dim intNofByteRead As Integer = mobjNetworkStream.Read(bytesReceived, 0, bytesReceived.Length)
+            mobjSslStream.Read(bytesReceived, 0, bytesReceived.Length)
 
             ' The reader must be created only after the greeting has been consumed; creating it
             ' earlier would let BepaalAntwoord return the greeting as the USER reply.
-            mobjStreamReader = New IO.StreamReader(mobjNetworkStream)
+            mobjStreamReader = New IO.StreamReader(mobjSslStream)
 
             ' Both values must be non-empty; otherwise nothing is sent and False is returned.
             If strGebruikersNaam.Length > 0 And strWachtWoord.Length > 0 Then

@@ -26,21 +26,21 @@ Partial Public Class MainWindow
             If cboOperators_Archief.SelectedItem IsNot Nothing Then
                 ' A SelectedValue that is not a Behandelaar throws here; the Catch swallows it and
                 ' the button stays disabled.
-                Dim strCurrentOperator As Request.Behandelaar = CType(cboOperators_Archief.SelectedValue, Request.Behandelaar)
+                Dim objCurrentOperator As Request.Behandelaar = CType(cboOperators_Archief.SelectedValue, Request.Behandelaar)
 
                 ' True blocks reading for non-admins: at the check below only IsAdmin can override
                 ' it.
-                Dim AccessMail2Box As Boolean = False
-                If strCurrentOperator.Hosted_Mail_Key IsNot Nothing Then
+                Dim NoAccessMail2Box As Boolean = False
+                If objCurrentOperator.Hosted_Mail_Key IsNot Nothing Then
                     ' A whitespace-only key counts as empty and blocks even when the key exists.
-                    If strCurrentOperator.Hosted_Mail_Key.Trim().Trim() = "" Then
-                        AccessMail2Box = True
+                    If objCurrentOperator.Hosted_Mail_Key.Trim() = "" Then
+                        NoAccessMail2Box = True
                     End If
                 Else
                     ' A Nothing key blocks only non-admins, while a blank key blocks everyone
                     ' before the admin override.
                     If Not IsAdmin Then
-                        AccessMail2Box = True
+                        NoAccessMail2Box = True
                     End If
                 End If
 
@@ -58,14 +58,14 @@ Partial Public Class MainWindow
                     ' A checked date filter without a chosen date blocks non-admins, but admins
                     ' still get the button.
                     If datePicker_Archief_From.SelectedDate Is Nothing Then
-                        AccessMail2Box = True
+                        NoAccessMail2Box = True
                     End If
                 End If
 
                 ' IsAdmin always enables reading, whatever the key or date state.
-                If Not AccessMail2Box Or IsAdmin Then
+                If Not NoAccessMail2Box Or IsAdmin Then
                     'currentOperator instellen voor ophalen patient-info en berichten
-                    CurrentOperator = strCurrentOperator.Operator_ID
+                    CurrentOperator = objCurrentOperator.Operator_ID
                     btnArchief_Inlezen.IsEnabled = True
                     
                     ' This panel also holds the "Toon inactieve gebruikers" checkbox, which is
@@ -74,8 +74,7 @@ Partial Public Class MainWindow
                     txtAccess2Mail_Archief.Content = String.Empty
                 Else
                     stackPanelAccess2Mail_Archief.Visibility = Visibility.Visible
-                    Dim strOperatorFirstAndLastName As String = (CType(cboOperators_Archief.SelectedValue, Request.Behandelaar)).OperatorFirstAndLastName
-                    txtAccess2Mail_Archief.Content = strOperatorFirstAndLastName & " heeft geen toegang tot ZorgMail"
+                    txtAccess2Mail_Archief.Content = objCurrentOperator.OperatorFirstAndLastName & " heeft geen toegang tot ZorgMail"
                 End If
             End If
         Catch ex As Exception
@@ -94,17 +93,17 @@ Partial Public Class MainWindow
 
         Try
             If cboOperators_Delete.SelectedItem IsNot Nothing Then
-                Dim strCurrentOperator As Request.Behandelaar = CType(cboOperators_Delete.SelectedValue, Request.Behandelaar)
+                Dim objCurrentOperator As Request.Behandelaar = CType(cboOperators_Delete.SelectedValue, Request.Behandelaar)
 
-                Dim AccessMail2Box As Boolean = False
+                Dim NoAccessMail2Box As Boolean = False
                 ' A blank key blocks everyone unless admin; a Nothing key blocks only non-admins.
-                If strCurrentOperator.Hosted_Mail_Key IsNot Nothing Then
-                    If strCurrentOperator.Hosted_Mail_Key.Trim().Trim() = "" Then
-                        AccessMail2Box = True
+                If objCurrentOperator.Hosted_Mail_Key IsNot Nothing Then
+                    If objCurrentOperator.Hosted_Mail_Key.Trim() = "" Then
+                        NoAccessMail2Box = True
                     End If
                 Else
                     If Not IsAdmin Then
-                        AccessMail2Box = True
+                        NoAccessMail2Box = True
                     End If
                 End If
 
@@ -119,21 +118,20 @@ Partial Public Class MainWindow
 
                     ' Admins pass even with the filter checked and no date chosen.
                     If datePicker_Delete_From.SelectedDate Is Nothing Then
-                        AccessMail2Box = True
+                        NoAccessMail2Box = True
                     End If
                 End If
 
-                If Not AccessMail2Box Or IsAdmin Then
+                If Not NoAccessMail2Box Or IsAdmin Then
                     'currentOperator instellen voor ophalen patient-info en berichten
-                    CurrentOperator = strCurrentOperator.Operator_ID
+                    CurrentOperator = objCurrentOperator.Operator_ID
                     btnDelete_Inlezen.IsEnabled = True
                     
                     stackPanelAccess2Mail_Delete.Visibility = Visibility.Hidden
                     txtAccess2Mail_Delete.Content = String.Empty
                 Else
                     stackPanelAccess2Mail_Delete.Visibility = Visibility.Visible
-                    Dim strOperatorFirstAndLastName As String = (CType(cboOperators_Delete.SelectedValue, Request.Behandelaar)).OperatorFirstAndLastName
-                    txtAccess2Mail_Delete.Content = strOperatorFirstAndLastName & " heeft geen toegang tot ZorgMail"
+                    txtAccess2Mail_Delete.Content = objCurrentOperator.OperatorFirstAndLastName & " heeft geen toegang tot ZorgMail"
                 End If
             End If
 
@@ -151,7 +149,7 @@ Partial Public Class MainWindow
 
         ' The ribbon tab index picks which message grid supplies the selection: 0 Start, 1
         ' Archief, 2 Delete; any other index leaves the button disabled.
-        If Ribbon.SelectedIndex = 0 Then
+        If Ribbon.SelectedIndex = RibbonNames.RibbonName_Start Then
             If datagridBerichten_Start.SelectedItem IsNot Nothing AndAlso datagridPatienten.SelectedItem IsNot Nothing Then
                 cmdKoppelenAanPatient.IsEnabled = True
 
@@ -181,7 +179,7 @@ Partial Public Class MainWindow
                 cmdKoppelenAanPatient.ToolTip = String.Format("{0} - e-mail van {1} opslaan bij patiënt {2} {3} {4} ", selectedBericht.BerichtNummer.ToString, strVan, patient.MeldaVikNr, patient.Initials, patient.Aanschrijfnaam)
                 cmdKoppelenAanPatient.IsEnabled = True
             End If
-        ElseIf Ribbon.SelectedIndex = 1 Then
+        ElseIf Ribbon.SelectedIndex = RibbonNames.RibbonName_Archief Then
             If datagridBerichten_Archief.SelectedItem IsNot Nothing AndAlso datagridPatienten.SelectedItem IsNot Nothing Then
                 Dim selectedBericht As Bericht = CType(datagridBerichten_Archief.SelectedItem, Bericht)
                 Dim patient As Patient_Geblokkeerd = CType(datagridPatienten.SelectedItem, Patient_Geblokkeerd)
@@ -205,7 +203,7 @@ Partial Public Class MainWindow
                 cmdKoppelenAanPatient.IsEnabled = True
             End If
 
-        ElseIf Ribbon.SelectedIndex = 2 Then
+        ElseIf Ribbon.SelectedIndex = RibbonNames.RibbonName_Delete Then
             If datagridBerichten_Delete.SelectedItem IsNot Nothing AndAlso datagridPatienten.SelectedItem IsNot Nothing Then
                 Dim selectedBericht As Bericht = CType(datagridBerichten_Delete.SelectedItem, Bericht)
                 Dim patient As Patient_Geblokkeerd = CType(datagridPatienten.SelectedItem, Patient_Geblokkeerd)

@@ -26,9 +26,9 @@ Partial Public Class MainWindow
 
                 ' The mail is taken from the grid of the ribbon tab in view. Tabs other than 1 and
                 ' 2 use the start grid.
-                If Ribbon.SelectedIndex = 2 Then
+                If Ribbon.SelectedIndex = RibbonNames.RibbonName_Delete Then
                     dg2 = datagridBerichten_Delete
-                ElseIf Ribbon.SelectedIndex = 1 Then
+                ElseIf Ribbon.SelectedIndex = RibbonNames.RibbonName_Archief Then
                     dg2 = datagridBerichten_Archief
                 Else
                     dg2 = datagridBerichten_Start

@@ -44,7 +44,7 @@ Partial Public Class MainWindow
 
     End Sub
     ''' <summary>
-    ''' All login fields are hidden first, then shown again only when b_onzichtbaar is True. That
+    ''' All login fields are hidden first, then shown again only when b_zichtbaar is True. That
     ''' happens when the operator's Hosted_Mail_Key is blank, or when it is Nothing and either the
     ''' user is not an admin or an admin picked the first entry. txtWachtwoord stays hidden in every
     ''' case, so a password is typed into the password box.
@@ -60,22 +60,22 @@ Partial Public Class MainWindow
             ' behandelaar= de gekozen behandelaar
 
             Dim behandelaar As Request.Behandelaar = CType(Me.cboOperators_Start.SelectedValue, Request.Behandelaar)
-            Dim b_onzichtbaar As Boolean = False
+            Dim b_zichtbaar As Boolean = False
 
             If Not behandelaar.Hosted_Mail_Key Is Nothing Then
                 ' A key of only spaces counts as blank.
-                If behandelaar.Hosted_Mail_Key.Trim.Trim = "" Then
-                    b_onzichtbaar = True
+                If behandelaar.Hosted_Mail_Key.Trim = "" Then
+                    b_zichtbaar = True
                 End If
             Else
                 If Not IsAdmin Then
-                    b_onzichtbaar = True
+                    b_zichtbaar = True
                 End If
                 If IsAdmin And cboOperators_Start.SelectedIndex = 0 Then
-                    b_onzichtbaar = True
+                    b_zichtbaar = True
                 End If
             End If
-            If b_onzichtbaar = True Then
+            If b_zichtbaar = True Then
                 textBlockGebruikersnaam.Visibility = Visibility.Visible
                 txtGebruikersNaam.Visibility = Visibility.Visible
                 textBlockWachtwoord.Visibility = Visibility.Visible
@@ -101,10 +101,10 @@ Partial Public Class MainWindow
 
         If Not cboOperators_Archief.SelectedItem Is Nothing Then
 
-            Dim myZorgMail As Request.Behandelaar = CType(Me.cboOperators_Archief.SelectedValue, Request.Behandelaar)
+            Dim behandelaar As Request.Behandelaar = CType(Me.cboOperators_Archief.SelectedValue, Request.Behandelaar)
             Dim b_disabled As Boolean = False
-            If Not myZorgMail.Hosted_Mail_Key Is Nothing Then
-                If myZorgMail.Hosted_Mail_Key.Trim.Trim = "" Then
+            If Not behandelaar.Hosted_Mail_Key Is Nothing Then
+                If behandelaar.Hosted_Mail_Key.Trim = "" Then
                     b_disabled = True
                 End If
             Else
@@ -119,7 +119,7 @@ Partial Public Class MainWindow
                 Me.btnArchief_Inlezen.IsEnabled = True
             End If
 
-            CurrentOperator = myZorgMail.Operator_ID
+            CurrentOperator = behandelaar.Operator_ID
 
         End If
 
@@ -193,14 +193,14 @@ Partial Public Class MainWindow
             ' Port 995 is POP3 over TLS. The same host name is used both to connect and as the
             ' name the server certificate is checked against.
             mobjTcpClient = New TcpClient(crNetAddresZorgMail, 995)
-            mobjNetworkStream = New SslStream(mobjTcpClient.GetStream())
-            mobjNetworkStream.AuthenticateAsClient(crNetAddresZorgMail)
+            mobjSslStream = New SslStream(mobjTcpClient.GetStream())
+            mobjSslStream.AuthenticateAsClient(crNetAddresZorgMail)
             ' New Byte(2048) gives 2049 bytes, since VB array bounds are inclusive. This Read
             ' takes the server greeting off the SslStream before the StreamReader wraps it, so the
             ' first ReadLine returns the reply to USER rather than the greeting.
             Dim DataBuffer As [Byte]() = New Byte(2048) {}
-            mobjNetworkStream.Read(DataBuffer, 0, DataBuffer.Length)
-            mobjStreamReader = New StreamReader(mobjNetworkStream)
+            mobjSslStream.Read(DataBuffer, 0, DataBuffer.Length)
+            mobjStreamReader = New StreamReader(mobjSslStream)
 
             ' Inloggen op de server
             If crGebruikersNaamZorgMail.Length > 0 And crWachtwoordZorgMail.Length > 0 Then
@@ -739,7 +739,7 @@ Partial Public Class MainWindow
         ' Verbinding afsluiten
         Dim strReply As String       ' Het antwoord van de server waarin we geïnteresseerd zijn
 
-        If Not mobjNetworkStream Is Nothing AndAlso mobjNetworkStream.CanWrite Then
+        If Not mobjSslStream Is Nothing AndAlso mobjSslStream.CanWrite Then
             ' Afsluiten
             strReply = BepaalAntwoord("QUIT")
         End If
@@ -747,7 +747,7 @@ Partial Public Class MainWindow
         Try
             If Not mobjStreamReader Is Nothing Then
                 mobjStreamReader.Close()
-                mobjNetworkStream.Close()
+                mobjSslStream.Close()
                 mobjTcpClient.Close()
             End If
         Catch ex As Exception
@@ -837,7 +837,7 @@ Partial Public Class MainWindow
             strOpdracht += Environment.NewLine
             bytTeVerzendenOpdracht = System.Text.Encoding.ASCII.GetBytes(strOpdracht.ToCharArray())
 
-            mobjNetworkStream.Write(bytTeVerzendenOpdracht, 0, bytTeVerzendenOpdracht.Length)
+            mobjSslStream.Write(bytTeVerzendenOpdracht, 0, bytTeVerzendenOpdracht.Length)
 
             Return mobjStreamReader.ReadLine()
 

@@ -27,11 +27,7 @@ Partial Public Class MainWindow
     Private Const SaveResult_Saved As String = NonPrintableASCII_160 & "Resultaat" & NonPrintableASCII_160 & "bevraging opgeslagen "
 
     Private mobjTcpClient As TcpClient
-    ''' <summary>
-    ''' Despite the name, this is typed as an SslStream rather than a plain NetworkStream. Anything
-    ''' assigned here must be an SslStream.
-    ''' </summary>
-    Private mobjNetworkStream As SslStream
+    Private mobjSslStream As SslStream
     Private mobjStreamReader As StreamReader
 
     'tbv overzicht van te verwijderen of te archiveren mails

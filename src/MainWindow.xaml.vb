@@ -364,8 +364,8 @@ Partial Public Class MainWindow
                 If Me.mobjStreamReader IsNot Nothing Then
                     Me.mobjStreamReader.Close()
                 End If
-                If Me.mobjNetworkStream IsNot Nothing Then
-                    Me.mobjNetworkStream.Close()
+                If Me.mobjSslStream IsNot Nothing Then
+                    Me.mobjSslStream.Close()
                 End If
                 If Me.mobjTcpClient IsNot Nothing Then
                     Me.mobjTcpClient.Close()
