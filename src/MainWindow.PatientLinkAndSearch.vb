@@ -221,7 +221,6 @@ Partial Public Class MainWindow
                                     strSQL = strSQL & "VALUES (?, ?)"
 
                                     Dim cmd3 As New OleDbCommand(strSQL, con)
-                                    cmd3 = New OleDbCommand(strSQL, con)
                                     cmd3.Parameters.AddWithValue("@Patient_ID", patient.Patient_ID)
                                     ' Dir returns only the file name, so Letters_URL holds the
                                     ' name without its folder.
@@ -242,8 +241,7 @@ Partial Public Class MainWindow
                                         ' 4711 gives 4712, and the Item row below reuses it.
                                         strSQL = "Select MAX(Treatment_ID) As LastTreatment "
                                         strSQL = strSQL & "FROM Treatment"
-                                        Dim CommandTreatment As New OleDbCommand
-                                        CommandTreatment = New OleDbCommand(strSQL, con)
+                                        Dim CommandTreatment As New OleDbCommand(strSQL, con)
                                         Dim datumVerrichting = Now
                                         Dim treatment_ID As Integer = 0
                                         ' State is a flag set, so Open is tested with And. The
@@ -435,19 +433,19 @@ Partial Public Class MainWindow
                                                             Loop
                                                             strStep = "Stap 9: " & fullName
 
-                                                            Dim ReplaceBustards As Boolean = False
+                                                            Dim bMoveFailed As Boolean = False
                                                             Try
                                                                 File.Move(bijlageFullName, fullName)
                                                             Catch ex As Exception
-                                                                ReplaceBustards = True
+                                                                bMoveFailed = True
                                                             End Try
 
                                                             ' This retry runs only when the move failed and the
                                                             ' target path is longer than 245 characters. Any
                                                             ' other move failure is left to the existence check
                                                             ' below.
-                                                            If ReplaceBustards Then
-                                                                ReplaceBustards = False
+                                                            If bMoveFailed Then
+                                                                bMoveFailed = False
                                                                 If fullName.Length > 245 Then
 
                                                                     ' Each pass drops characters 27 to 29 of the name
@@ -466,7 +464,7 @@ Partial Public Class MainWindow
                                                                     Try
                                                                         File.Move(bijlageFullName, fullName)
                                                                     Catch ex As Exception
-                                                                        ReplaceBustards = True
+                                                                        bMoveFailed = True
                                                                     End Try
                                                                 End If
                                                             End If
@@ -484,7 +482,6 @@ Partial Public Class MainWindow
                                                                     strSQL = strSQL & "VALUES (?, ?)"
 
                                                                     Dim cmd3 As New OleDbCommand(strSQL, con)
-                                                                    cmd3 = New OleDbCommand(strSQL, con)
                                                                     cmd3.Parameters.AddWithValue("@Patient_ID", patient.Patient_ID)
                                                                     cmd3.Parameters.AddWithValue("@Letters_URL", Dir(fullName, vbNormal))
                                                                     cmd3.ExecuteNonQuery()

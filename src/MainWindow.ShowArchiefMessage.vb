@@ -39,7 +39,7 @@ Partial Public Class MainWindow
                 Dim selectedBericht As Bericht
 
                 selectedBericht = CType(Me.datagridBerichten_Archief.SelectedItem, Bericht)
-                Dim NewBericht As New EmailMessage
+                Dim NewEmailMessage As New EmailMessage
 
                 With selectedBericht
                     Me.txtVan_Archief.Text = .Van
@@ -54,7 +54,7 @@ Partial Public Class MainWindow
                         Me.imgAttachment_Archief.Visibility = Visibility.Hidden
 
                     ElseIf .Attachments.Count <> 0 Then
-                        With NewBericht
+                        With NewEmailMessage
                             .m_SourceCode = selectedBericht.Mail_Raw
                             .m_UniqueID = selectedBericht.BerichtID
                             .DecodeMail(False)
@@ -85,7 +85,7 @@ Partial Public Class MainWindow
                         Dim mailBody As String
                         Dim bodyPart As String
 
-                        Dim BodyPart_Method As Integer
+                        Dim iPos As Integer
                         Dim bodyContentIdcidPart As String
                         Dim NewMailAttachment As MailAttachment
                         Dim RichTextToAdd As String
@@ -95,12 +95,11 @@ Partial Public Class MainWindow
 
                         'Enkel in deze situatie valt het op dat charset=iso-8859-1 roet in het eten kan gooien
                         'Mag weg / verwijderd worden in de body want is niet meer van toepassing
-                        BodyPart_Method = mailBody.IndexOf("charset=")
-                        If BodyPart_Method > -1 Then
-                            bodyPart = Mid(mailBody, BodyPart_Method)
-                            bodyPart = Mid(mailBody, BodyPart_Method)
-                            BodyPart_Method = bodyPart.IndexOf(">")
-                            bodyPart = Mid(bodyPart, 1, BodyPart_Method + 1)
+                        iPos = mailBody.IndexOf("charset=")
+                        If iPos > -1 Then
+                            bodyPart = Mid(mailBody, iPos)
+                            iPos = bodyPart.IndexOf(">")
+                            bodyPart = Mid(bodyPart, 1, iPos + 1)
 
                             mailBody = Replace(mailBody, bodyPart, " charset=UTF-8"">")
                         Else
@@ -113,17 +112,17 @@ Partial Public Class MainWindow
 
                         For Each Attachment In AttachmentsTotal
                             If Attachment.m_ContentID IsNot Nothing Then
-                                BodyPart_Method = mailBody.IndexOf(Attachment.m_ContentID)
-                                If BodyPart_Method > -1 Then
+                                iPos = mailBody.IndexOf(Attachment.m_ContentID)
+                                If iPos > -1 Then
                                     bodyContentIdcidPart = String.Empty
-                                    Do While mailBody.Substring(BodyPart_Method, 1) <> "<"
-                                        BodyPart_Method -= 1
-                                        If BodyPart_Method < 1 Then Exit Do
+                                    Do While mailBody.Substring(iPos, 1) <> "<"
+                                        iPos -= 1
+                                        If iPos < 1 Then Exit Do
                                     Loop
 
-                                    bodyContentIdcidPart = Mid(mailBody, BodyPart_Method + 1)
-                                    BodyPart_Method = bodyContentIdcidPart.IndexOf(">")
-                                    bodyContentIdcidPart = Mid(bodyContentIdcidPart, 1, BodyPart_Method + 1)
+                                    bodyContentIdcidPart = Mid(mailBody, iPos + 1)
+                                    iPos = bodyContentIdcidPart.IndexOf(">")
+                                    bodyContentIdcidPart = Mid(bodyContentIdcidPart, 1, iPos + 1)
                                     mailBody = Replace(mailBody, bodyContentIdcidPart, GetDataURL(Attachment.FileName, Attachment.m_Content))
 
                                     AttachmentName = Attachment.FileName

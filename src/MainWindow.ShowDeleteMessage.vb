@@ -21,7 +21,7 @@ Partial Public Class MainWindow
             Dim bFout As Boolean
             Dim htmlBody As String
             Dim AttachmentList As ObservableCollection(Of Request.MailAttachment)
-            Dim InlineList As ObservableCollection(Of Request.MailAttachment)
+            Dim AllAttachments As ObservableCollection(Of Request.MailAttachment)
 
             m_bWebView2Active = False
 
@@ -47,10 +47,10 @@ Partial Public Class MainWindow
 
             '' Init
             AttachmentList = New ObservableCollection(Of Request.MailAttachment)
-            InlineList = New ObservableCollection(Of Request.MailAttachment)
+            AllAttachments = New ObservableCollection(Of Request.MailAttachment)
 
             Dim MyBericht As Request.Bericht = datagridBerichten_Delete.SelectedItem
-            Dim m_clsMail As New Request.EmailMessage
+            Dim clsMail As New Request.EmailMessage
 
             With MyBericht
                 '' Lees het onderwerp en de datum
@@ -67,7 +67,7 @@ Partial Public Class MainWindow
                     imgAttachment_Delete.Visibility = Visibility.Hidden
                 Else
                     If .Attachments.Count Then
-                        With m_clsMail
+                        With clsMail
                             .m_SourceCode = MyBericht.Mail_Raw
                             .m_UniqueID = MyBericht.BerichtID
                             .DecodeMail(False)
@@ -76,7 +76,7 @@ Partial Public Class MainWindow
                                     .Content = attachment.Content,
                                     .m_TransEncoding = attachment.ContentTransferEncoding,
                                     .m_ContentID = attachment.m_ContentID}
-                                InlineList.Add(MailAttachment)
+                                AllAttachments.Add(MailAttachment)
                             Next
                         End With
                     End If
@@ -102,7 +102,6 @@ Partial Public Class MainWindow
                     If iPos > -1 Then
                         '' Tekst van HTML is ISO-8859-1 maar browser gebruikt UTF-8
                         Dim strTemp As String = Mid(htmlBody, iPos)
-                        strTemp = Mid(htmlBody, iPos)
                         iPos = strTemp.IndexOf(">")
                         strTemp = Mid(strTemp, 1, iPos + 1)
                         htmlBody = Replace(htmlBody, strTemp, " charset=UTF-8"">")
@@ -114,7 +113,7 @@ Partial Public Class MainWindow
 
                     Dim ForInline As String = htmlBody
                     Dim strFileNameForInline As String = String.Empty
-                    For Each attachment In InlineList
+                    For Each attachment In AllAttachments
                         If attachment.m_ContentID IsNot Nothing Then
                             iPos = htmlBody.IndexOf(attachment.m_ContentID)
                             If iPos > -1 Then
@@ -321,7 +320,7 @@ Partial Public Class MainWindow
                                     txtBerichtBody_Delete.Visibility = Visibility.Hidden
                                     wbrBerichtbody_Delete.Visibility = Visibility.Visible
 
-                                    For Each attachment In InlineList.Except(AttachmentList).ToList()
+                                    For Each attachment In AllAttachments.Except(AttachmentList).ToList()
                                         AttachmentList.Add(attachment)
                                     Next
 
@@ -381,7 +380,7 @@ Partial Public Class MainWindow
                     wbrBerichtbody_Delete.Visibility = Visibility.Hidden
                     wbrBerichtbody_Delete_Explorer.Visibility = Visibility.Hidden
 
-                    AttachmentList = InlineList
+                    AttachmentList = AllAttachments
                 End If
 
                 txtOnderwerp_Delete.Foreground = New SolidColorBrush(Colors.Black)

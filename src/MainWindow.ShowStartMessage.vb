@@ -117,7 +117,6 @@ Partial Public Class MainWindow
                     Dim plaats As Integer = strBerichtBody_Html.IndexOf("charset=")
                     If plaats > -1 Then
                         Dim getCode As String = Mid(strBerichtBody_Html, plaats)
-                        getCode = Mid(strBerichtBody_Html, plaats)
                         plaats = getCode.IndexOf(">")
                         getCode = Mid(getCode, 1, plaats + 1)
                         strBerichtBody_Html = Replace(strBerichtBody_Html, getCode, " charset=UTF-8"">")
