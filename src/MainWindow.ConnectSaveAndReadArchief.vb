@@ -282,7 +282,6 @@ Partial Public Class MainWindow
 
 
                     i += 1
-                    Dim strDate As String = String.Empty
 
                     Dim strMailRaw As String = File.ReadAllText(strFileName)
                     Dim messageNew As Request.EmailMessage = New Request.EmailMessage()
@@ -319,7 +318,6 @@ Partial Public Class MainWindow
                     ' Invoking at Background priority from the UI thread lets queued render work
                     ' run first, so the bar redraws while this loop still holds the thread.
                     Me.Dispatcher.Invoke(updateProgressDelegate, System.Windows.Threading.DispatcherPriority.Background, New Object() {System.Windows.Controls.Primitives.RangeBase.ValueProperty, WaitingProgressBar.Value})
-                    Dim strZorgmail As String = messageNew.To
                     Dim strSubject As String = messageNew.Subject
                     Dim strFrom As String = messageNew.From
                     Dim strTo As String = messageNew.To
@@ -340,7 +338,7 @@ Partial Public Class MainWindow
                     If messageNew.Attachments.Count <> 0 Then
                         For Each attachment As MailAttachment In messageNew.Attachments
 
-                            Dim blnIsbodyHTML As Boolean = False
+                            Dim blnIsInline As Boolean = False
 
                             If Not messageNew.BodyHTML Is Nothing Then
                                 Dim strHTML As String = messageNew.BodyHTML
@@ -348,7 +346,7 @@ Partial Public Class MainWindow
                                 If Not attachment.m_ContentID Is Nothing Then
                                     intIndex = strHTML.IndexOf(attachment.m_ContentID)
                                     If intIndex > -1 Then
-                                        blnIsbodyHTML = True
+                                        blnIsInline = True
                                     End If
                                 End If
                             End If
@@ -368,7 +366,7 @@ Partial Public Class MainWindow
                                 ' Attachments whose Content-ID appears in the HTML body are kept
                                 ' in Attachments but are not counted in IsAttachment, the file
                                 ' list or the count.
-                                If blnIsbodyHTML = False Then
+                                If blnIsInline = False Then
                                     blnHasAttachment = True
                                     strAttachmentInfo &= attachment.FileName & Environment.NewLine
                                     intAantalAttachments += 1
@@ -450,8 +448,8 @@ Partial Public Class MainWindow
 
                     ' This is reached only when the list has at least one item, so Items(0)
                     ' exists.
-                    Dim testForObject As Bericht = CType(Me.datagridBerichten_Archief.Items(0), Bericht)
-                    .ScrollIntoView(testForObject)
+                    Dim firstBericht As Bericht = CType(Me.datagridBerichten_Archief.Items(0), Bericht)
+                    .ScrollIntoView(firstBericht)
                     .GridLinesVisibility = DataGridGridLinesVisibility.All
                     txtBerichten_Archief.Text = ""
                     txtBerichten_Archief.Visibility = Visibility.Hidden

@@ -29,7 +29,7 @@ Partial Public Class MainWindow
 
             txtBerichten_Start.Text = "Verbinding maken met server..."
             txtBerichten_Start.Visibility = Windows.Visibility.Visible
-            lblStatusbar_CurrentStatus.Content = "Verbinden met " & txtMailServer.Text.ToString
+            lblStatusbar_CurrentStatus.Content = "Verbinden met " & txtMailServer.Text
 
             'Make progressbar visible and set max to run completely
             WaitingProgressBar.Visibility = Windows.Visibility.Visible
@@ -77,7 +77,7 @@ Partial Public Class MainWindow
                 ' blnStart is True here, so this always disables the connect button.
                 Me.btnStart_VerbindingMaken.IsEnabled = Not blnStart
 
-                lblStatusbar_CurrentStatus.Content = "Verbinden met " & txtMailServer.Text.ToString & " gereed"
+                lblStatusbar_CurrentStatus.Content = "Verbinden met " & txtMailServer.Text & " gereed"
                 txtBerichten_Start.Text = "Verbinding maken met server... toegang verleend... berichten ophalen..."
                 WaitingProgressBar.Value = WaitingProgressBar.Value + 1
                 DoEvents()
@@ -88,7 +88,7 @@ Partial Public Class MainWindow
                 lstBerichtKenmerk = BepaalBerichten()
                 ' Nothing means the server returned no list; that case only updates the texts.
                 If lstBerichtKenmerk IsNot Nothing Then
-                    lblStatusbar_CurrentStatus.Content = "Verbinden met " & txtMailServer.Text.ToString & " gereed"
+                    lblStatusbar_CurrentStatus.Content = "Verbinden met " & txtMailServer.Text & " gereed"
                     txtBerichten_Start.Text = "Verbinding maken met server... toegang verleend... berichten zijn opgehaald..."
 
                     'Reverse order so newest message comes first
@@ -121,10 +121,9 @@ Partial Public Class MainWindow
                                       oUpdateProgressBarDelegate,
                                       Windows.Threading.DispatcherPriority.Background,
                                       New Object() {Windows.Controls.Primitives.RangeBase.ValueProperty,
-                                                       CDbl(WaitingProgressBar.Value)}
+                                                       WaitingProgressBar.Value}
                                      )
 
-                        Dim strNaar As String = EmailMessage_Temp.To
                         Dim strOnderwerp As String = EmailMessage_Temp.Subject
                         Dim strVan As String = EmailMessage_Temp.From
                         Dim strAan As String = EmailMessage_Temp.To
@@ -137,7 +136,7 @@ Partial Public Class MainWindow
 
                         Dim strAttachment As String = String.Empty
                         Dim iAttachmentAantal As Integer = 0
-                        Dim strPriority As Request.EmailMessage.MailPriority = EmailMessage_Temp.Priority
+                        Dim ePriority As Request.EmailMessage.MailPriority = EmailMessage_Temp.Priority
                         Dim strCc As String = EmailMessage_Temp.Cc
 
                         Dim blnNotDelivered As Boolean = False
@@ -147,7 +146,7 @@ Partial Public Class MainWindow
                         'Steek alle bijlages in attachments. Maak kenmerk attachments aan.
                         If EmailMessage_Temp.Attachments.Count <> 0 Then
                             For Each oAttachmentsItem As Request.MailAttachment In EmailMessage_Temp.Attachments
-                                Dim blnIsBodyCondition As Boolean = False
+                                Dim blnIsInline As Boolean = False
 
                                 ' An attachment whose ContentID occurs in the HTML body is an
                                 ' inline part. It stays in Attachments but is not counted or
@@ -155,7 +154,7 @@ Partial Public Class MainWindow
                                 If EmailMessage_Temp.BodyHTML IsNot Nothing Then
                                     Dim strMailBodyHTML As String = EmailMessage_Temp.BodyHTML
                                     If oAttachmentsItem.m_ContentID IsNot Nothing Then
-                                        If strMailBodyHTML.IndexOf(oAttachmentsItem.m_ContentID) > -1 Then blnIsBodyCondition = True
+                                        If strMailBodyHTML.IndexOf(oAttachmentsItem.m_ContentID) > -1 Then blnIsInline = True
                                     End If
                                 End If
 
@@ -171,7 +170,7 @@ Partial Public Class MainWindow
                                                                                                 .Content = oAttachmentsItem.Content}
                                     oAttachmentsList.Add(oAttachment)
 
-                                    If Not blnIsBodyCondition Then
+                                    If Not blnIsInline Then
                                         blnIsAttachment = True
                                         ' Names are joined by new lines; the trailing separator is
                                         ' removed after the loop.
@@ -198,7 +197,7 @@ Partial Public Class MainWindow
                                                                    .BodyHTML = strBodyHTML,
                                                                    .Attachments = oAttachmentsList,
                                                                    .Attachment = strAttachment,
-                                                                   .Priority = strPriority,
+                                                                   .Priority = ePriority,
                                                                    .Cc = strCc,
                                                                    .Mail_Raw = strBericht,
                                                                    .AttachmentAantal = iAttachmentAantal,

@@ -145,7 +145,7 @@ Partial Public Class MainWindow
                     Dim xMail As New SyteNo.Request.EmailMessage
                     xMail.m_SourceCode = sMailContent
 
-                    Dim s8 As String
+                    Dim sIDPart As String
                     ' The name is expected to hold "ID =", then the number, a space and the unique
                     ' ID, e.g. "ID = 123 abc.txt" gives "123" and "abc". Without "ID =" or the
                     ' space, the defaults "0" and " - " are used.
@@ -154,11 +154,11 @@ Partial Public Class MainWindow
                     Dim sUniqueID As String = String.Empty
 
                     If iPos > -1 Then
-                        s8 = Trim(FileName.Substring(iPos + 4))
-                        iPos = s8.IndexOf(" ")
+                        sIDPart = Trim(FileName.Substring(iPos + 4))
+                        iPos = sIDPart.IndexOf(" ")
                         If iPos > -1 Then
-                            sUniqueID = Trim(s8.Substring(iPos))
-                            sID = Trim(s8.Substring(0, iPos))
+                            sUniqueID = Trim(sIDPart.Substring(iPos))
+                            sID = Trim(sIDPart.Substring(0, iPos))
                         Else
                             sID = "0"
                             sUniqueID = " - "
@@ -183,7 +183,6 @@ Partial Public Class MainWindow
                     Dim Aan As String = xMail.To
                     Dim Onderwerp As String = xMail.Subject
                     Dim Van As String = xMail.From
-                    Dim Dto As String = xMail.To
                     Dim Body As String = xMail.Body
                     Dim BodyHTML As String = xMail.BodyHTML
                     Dim EMailDate As Date = xMail.Date
@@ -200,7 +199,7 @@ Partial Public Class MainWindow
                     If xMail.Attachments.Count <> 0 Then
 
                         For Each _Bijlage As Request.MailAttachment In xMail.Attachments
-                            Dim IsInsteadOfHTML As Boolean = False
+                            Dim IsInline As Boolean = False
 
                             ' An attachment whose ContentID occurs in the HTML body is treated as
                             ' inline. It is still stored in Attachments but is not counted, listed
@@ -210,7 +209,7 @@ Partial Public Class MainWindow
                                 If _Bijlage.m_ContentID IsNot Nothing Then
                                     Dim iIndex As Integer = sHTMLBody.IndexOf(_Bijlage.m_ContentID)
                                     If iIndex > -1 Then
-                                        IsInsteadOfHTML = True
+                                        IsInline = True
                                     End If
                                 End If
                             End If
@@ -231,7 +230,7 @@ Partial Public Class MainWindow
                                 }
                                 oBerichtAttachments.Add(oBAttachment)
 
-                                If IsInsteadOfHTML = False Then
+                                If IsInline = False Then
                                     bHasAttachment = True
                                     sAttachment = sAttachment & _Bijlage.FileName & Environment.NewLine
                                     iAantal += 1
@@ -247,7 +246,7 @@ Partial Public Class MainWindow
                     ' after the last name.
                     sAttachment = sAttachment.TrimEnd(Environment.NewLine.ToCharArray)
 
-                    CurrentBericht = New Bericht With {.NotDelivered_Text = NotDelivered_Text, .NotDelivered = bNotDelivered, .IsAttachment = bHasAttachment, .Van = Van, .Aan = Dto, .Onderwerp = Onderwerp, .BerichtNummer = sID, .BerichtID = sUniqueID, .EMailDate = EMailDate, .Body = Body, .BodyHTML = BodyHTML, .Attachments = oBerichtAttachments, .Attachment = sAttachment, .Priority = Prioriteit, .Cc = CC, .Mail_Raw = sMailContent, .AttachmentAantal = iAantal, .Bestandsnaam = FileName, .Gelezen = False}
+                    CurrentBericht = New Bericht With {.NotDelivered_Text = NotDelivered_Text, .NotDelivered = bNotDelivered, .IsAttachment = bHasAttachment, .Van = Van, .Aan = Aan, .Onderwerp = Onderwerp, .BerichtNummer = sID, .BerichtID = sUniqueID, .EMailDate = EMailDate, .Body = Body, .BodyHTML = BodyHTML, .Attachments = oBerichtAttachments, .Attachment = sAttachment, .Priority = Prioriteit, .Cc = CC, .Mail_Raw = sMailContent, .AttachmentAantal = iAantal, .Bestandsnaam = FileName, .Gelezen = False}
 
                     CurrentBerichten_Delete.Add(CurrentBericht)
 
@@ -306,20 +305,20 @@ Partial Public Class MainWindow
                 Else
                     .Visibility = Visibility.Hidden
 
-                    Dim Bericht As String = String.Empty
+                    Dim sNotification_Text As String = String.Empty
                     If sFilter = "No permission" Then
-                        Bericht = "Geen toestemming om berichten in te zien."
+                        sNotification_Text = "Geen toestemming om berichten in te zien."
                     Else
-                        Bericht = "Er zijn geen berichten gevonden."
+                        sNotification_Text = "Er zijn geen berichten gevonden."
                     End If
 
                     If Aantal_Berichten > 1 Then
-                        Bericht &= Environment.NewLine & Environment.NewLine & String.Format("{0} berichten ingelezen." & Environment.NewLine & Environment.NewLine & "Geen bestand gevonden met datum vanaf {1} ", Aantal_Berichten.ToString, datePicker_Delete_From.Text) & "."
+                        sNotification_Text &= Environment.NewLine & Environment.NewLine & String.Format("{0} berichten ingelezen." & Environment.NewLine & Environment.NewLine & "Geen bestand gevonden met datum vanaf {1} ", Aantal_Berichten.ToString, datePicker_Delete_From.Text) & "."
                     ElseIf Aantal_Berichten > 0 Then
-                        Bericht &= Environment.NewLine & Environment.NewLine & String.Format("{0} bericht ingelezen." & Environment.NewLine & Environment.NewLine & "Geen bestand gevonden met datum vanaf {1} ", Aantal_Berichten.ToString, datePicker_Delete_From.Text) & "."
+                        sNotification_Text &= Environment.NewLine & Environment.NewLine & String.Format("{0} bericht ingelezen." & Environment.NewLine & Environment.NewLine & "Geen bestand gevonden met datum vanaf {1} ", Aantal_Berichten.ToString, datePicker_Delete_From.Text) & "."
                     End If
 
-                    txtBerichten_Delete.Text = Bericht
+                    txtBerichten_Delete.Text = sNotification_Text
                     txtBerichten_Delete.Visibility = Visibility.Visible
                     lblStatusbar_CurrentStatus.Content = String.Format("Gereed. {0} berichten ingelezen. Geen bestand gevonden met datum vanaf {1}", Aantal_Berichten.ToString, datePicker_Delete_From.Text)
                 End If
