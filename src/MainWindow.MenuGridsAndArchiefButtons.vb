@@ -11,7 +11,6 @@ Imports SyteNo.Request
 Imports SyteNo.SendMail
 Imports SyteNo.XMLProvider
 
-Imports class_MailItem = SyteNo.Request.Bericht
 Imports class_Request_Gebruiker = SyteNo.Request.Gebruiker
 Imports class_Request_GekoppeldPatient = SyteNo.Request.PatientGekoppeld
 Imports class_Request_Patient = SyteNo.Request.Patient
@@ -487,7 +486,7 @@ Partial Public Class MainWindow
 			' The selection is copied with ToList because each moved item is removed from
 			' CurrentBerichten_Archief, which would change SelectedItems while it is being
 			' enumerated.
-			For Each oMailItem As class_MailItem In datagridBerichten_Archief.SelectedItems.Cast(Of class_MailItem)().ToList()
+			For Each oMailItem As Bericht In datagridBerichten_Archief.SelectedItems.Cast(Of Bericht)().ToList()
 				Try
 					Dim oDirectoryInfo_Archief As DirectoryInfo = Nothing
 					oDirectoryInfo_Archief = Directory.CreateDirectory($"{ZorgMailSupportModule.CurrentPath_ZorgMail}Archief\")
@@ -538,7 +537,7 @@ Partial Public Class MainWindow
 
 									' Items(0) is only read after the Count check above, so an
 									' empty list never reaches it.
-									Dim oMailItemFirst = CType(datagridBerichten_Delete.Items.Item(0), class_MailItem)
+									Dim oMailItemFirst = CType(datagridBerichten_Delete.Items.Item(0), Bericht)
 									.ScrollIntoView(oMailItemFirst)
 									.GridLinesVisibility = DataGridGridLinesVisibility.All
 
@@ -582,7 +581,7 @@ Partial Public Class MainWindow
 						.BringIntoView()
 						.UpdateLayout()
 
-						Dim oMailItemFirst = CType(datagridBerichten_Archief.Items.Item(0), class_MailItem)
+						Dim oMailItemFirst = CType(datagridBerichten_Archief.Items.Item(0), Bericht)
 						.ScrollIntoView(oMailItemFirst)
 						.GridLinesVisibility = DataGridGridLinesVisibility.All
 

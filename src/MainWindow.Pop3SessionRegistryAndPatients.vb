@@ -375,7 +375,7 @@ Partial Public Class MainWindow
             httpKeyOpen =
                 Registry.ClassesRoot.OpenSubKey(strKey & "\shell\open\command", False)
 
-            GetDefaultBrowser = httpKeyOpen.GetValue(Nothing).ToString().ToLower().Replace(strQuote & "", "")
+            GetDefaultBrowser = httpKeyOpen.GetValue(Nothing).ToString().ToLower().Replace(strQuote, "")
 
             ' Everything after the last ".exe" is dropped to remove arguments. Example:
             ' "C:\Apps\Web\browser.exe" --single "%1" becomes c:\apps\web\browser.exe --single %1
@@ -720,10 +720,8 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Function GetDataURL(imgFile As String, strToBase64String As String) As String
 
-        GetDataURL = "<img src=" & Chr(34) & "data:image/" & Path.GetExtension(imgFile).Replace(".", "") &
+        Return "<img src=" & Chr(34) & "data:image/" & Path.GetExtension(imgFile).Replace(".", "") &
           ";base64," & strToBase64String & Chr(34) & " />"
-
-        Return GetDataURL
 
     End Function
 

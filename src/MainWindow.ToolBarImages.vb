@@ -21,7 +21,6 @@ Partial Public Class MainWindow
             ' 1.0, 144 DPI gives 1.5, 192 DPI gives 2.0. Only M11 decides the branch below; M22 is
             ' not tested.
             Dim CompositionTarget As Matrix = source.CompositionTarget.TransformToDevice
-            Dim xTrans As New ScaleTransform(1.0 / CompositionTarget.M11, 1.0 / CompositionTarget.M22)
 
             ' The thresholds run from highest to lowest, so each scale lands in the first branch
             ' it reaches. A scale of 1.75, for example, gets the 1.5 sizes.
@@ -149,8 +148,7 @@ Partial Public Class MainWindow
             ''''''''''''''''''''''''''''''''''''''''''''''''
 
             Try
-                Dim objImageStore As Request.ImageStore = Nothing
-                objImageStore = New Request.ImageStore
+                Dim objImageStore As New Request.ImageStore
                 ' The picker images use m_strExtraSmallImageSource_Datepicker, not the general
                 ' extra small size.
                 objImageStore.SelectDateCalendar = New BitmapImage(New Uri("Images/" & "table_selection_cell_" & m_strExtraSmallImageSource_Datepicker & ".png", UriKind.Relative))

@@ -397,9 +397,7 @@ Partial Public Class MainWindow
 
     Private Sub RibbonWindow_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
         ' haal the lege ruimte boven Ribbon
-        Dim _RibbonMarginTop As Double = -RibbonQuickAccessToolBar1.ActualHeight
-        Dim _Thickness As New Thickness(0, _RibbonMarginTop, 0, 0)
-        Ribbon.Margin = _Thickness
+        Ribbon.Margin = New Thickness(0, -RibbonQuickAccessToolBar1.ActualHeight, 0, 0)
 
         RibbonQuickAccessToolBar1.Visibility = Visibility.Hidden
         lblStatusbar_CurrentStatus.Content = String.Empty

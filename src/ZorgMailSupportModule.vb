@@ -335,14 +335,12 @@ Module ZorgMailSupportModule
                         Dim strSQLServerPassword As String = String.Empty
                         If strSQLServerUserId = "" Then
                             strSQLServerPassword = ""
-                        ElseIf strSQLServerUserId = "" Then
-                            strSQLServerPassword = ""
                         Else
                             strSQLServerPassword = ""
                             If My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "StartUp").GetValue("SQLServer_Password") IsNot Nothing Then
                                 strSQLServerPassword = My.Computer.Registry.CurrentUser.OpenSubKey(m_strRegistryPath & "Startup").GetValue("SQLServer_Password").ToString
                             End If
-                            If strSQLServerPassword = "" AndAlso strSQLServerPassword = "" Then
+                            If strSQLServerPassword = "" Then
                                 strSQLServerPassword = "YOUR_SQLSERVER_PASSWORD"
                             End If
                         End If

@@ -132,8 +132,8 @@ Partial Public Class windowSettings
         End If
         ' True when the checked option already equals the stored AccessValidation, so nothing
         ' needs saving; the Save button and the dirty flag follow the inverse of this value.
-        Dim bIsDirty_1 = (AccessValidation() = 0 AndAlso Option_0.IsChecked) OrElse (AccessValidation() = 1 AndAlso Option_1.IsChecked) OrElse (AccessValidation() = 2 AndAlso Option_2.IsChecked)
-        If bIsDirty_1 Then
+        Dim bIsUnchanged = (AccessValidation() = 0 AndAlso Option_0.IsChecked) OrElse (AccessValidation() = 1 AndAlso Option_1.IsChecked) OrElse (AccessValidation() = 2 AndAlso Option_2.IsChecked)
+        If bIsUnchanged Then
             btnSave.IsEnabled = False
             _IsDirty = False
         Else
@@ -193,7 +193,7 @@ Public Class windowWebSite
         End Try
     End Sub
 
-    Private Sub WebBrowserLoginIn_Navigated(sender As Object, e As NavigationEventArgs) Handles WebBrowserWebSite.Navigated
+    Private Sub WebBrowserWebSite_Navigated(sender As Object, e As NavigationEventArgs) Handles WebBrowserWebSite.Navigated
         ' Applied after every navigation, so each loaded page is covered.
         HideScriptErrors(WebBrowserWebSite, True)
     End Sub

@@ -11,21 +11,10 @@ Namespace Request
 Public Class Behandelaar
     Implements INotifyPropertyChanged
 
-    Private __Operator_ID As Integer
+    Private _Operator_ID As Integer
     Public Property Declarant_ID As Integer
     Public Property Profession_ID As Integer
     Public Property InvoicePrivateOnOperator_ID As Integer
-    ''' <summary>
-    ''' Operator_ID reads and writes __Operator_ID through this private property.
-    ''' </summary>
-    Private Property _Operator_ID As Integer
-        Get
-            Return __Operator_ID
-        End Get
-        Set(value As Integer)
-            __Operator_ID = value
-        End Set
-    End Property
     Private _ZorgMail As String
     Private _Hosted_Mail_Key As String
     Private _Profession As String
@@ -37,7 +26,6 @@ Public Class Behandelaar
     Private _AgbPraktijkOperator As String
     Private _AgbPraktijkDeclarant As String
     Private _CurrentImage As BitmapImage
-    Private _IsAttachment As Boolean
     Public Property ZorgMail As String
         Get
             Return _ZorgMail
@@ -133,10 +121,9 @@ Public Class Behandelaar
             ' Operator_ID is padded to at least two digits with a trailing space, followed by the
             ' name, then a comma with no space, then Profession. With Operator_ID 7 this gives "07
             ' <name>,<profession>", and 123 gives "123 <name>,<profession>".
-            Return Format(Operator_ID, "00 ") & "" & OperatorFirstAndLastName & "" & "," & "" & Profession
+            Return Format(Operator_ID, "00 ") & OperatorFirstAndLastName & "," & Profession
         End Get
         Set(value As String)
-            _IsAttachment = _IsAttachment
         End Set
     End Property
     Public Property Operator_ID() As Integer
@@ -164,11 +151,11 @@ Public Class Behandelaar
 End Class
 
 ''' <summary>
-''' Holds the practitioner list under the name bf; it stays Nothing until a collection is assigned.
+''' Holds the practitioner list; it stays Nothing until a collection is assigned.
 ''' </summary>
 Public Class Behandelaars
     Private _Behandelaars As ObjectModel.ObservableCollection(Of Behandelaar)
-    Public Property bf() As ObjectModel.ObservableCollection(Of Behandelaar)
+    Public Property Behandelaar() As ObjectModel.ObservableCollection(Of Behandelaar)
         Get
             Return _Behandelaars
         End Get

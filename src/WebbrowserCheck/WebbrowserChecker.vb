@@ -58,11 +58,11 @@ Module WebbrowserChecker
                 ' The major version is the text before the first dot. For example, "11.0.9600"
                 ' gives an index of 2, so the major version is "11". With no dot, or a dot first,
                 ' EmulationCode stays Version0 and nothing is written.
-                Dim majorVersion As Integer = versionStr.IndexOf(".")
-                If majorVersion > 0 Then
+                Dim dotIndex As Integer = versionStr.IndexOf(".")
+                If dotIndex > 0 Then
                     ' A non-numeric prefix makes CInt throw, and the outer Try ends the whole
                     ' check. A major version below 8 matches no case and leaves Version0.
-                    Select Case CInt(versionStr.Substring(0, majorVersion))
+                    Select Case CInt(versionStr.Substring(0, dotIndex))
                         ' Every major version of 11 or higher maps to 11000. The Standards and
                         ' Edge members are never chosen here.
                         Case >= 11
