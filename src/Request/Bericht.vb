@@ -151,7 +151,6 @@ Public Class Bericht
             Return Format(EMailDate, "dd/MM/yyyy HH:mm")
         End Get
         Set(ByVal value As String)
-            EMailDate = EMailDate
         End Set
     End Property
 

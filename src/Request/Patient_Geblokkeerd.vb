@@ -58,7 +58,6 @@ Public Class Patient_Geblokkeerd
             Return myBlocked
         End Get
         Set(ByVal value As String)
-            Aanschrijfnaam = Aanschrijfnaam
         End Set
     End Property
     ''' <summary>
@@ -76,7 +75,6 @@ Public Class Patient_Geblokkeerd
             Return myContant
         End Get
         Set(ByVal value As String)
-            Aanschrijfnaam = Aanschrijfnaam
         End Set
     End Property
     Private _IsContant As Boolean
