@@ -238,7 +238,7 @@ Partial Public Class MainWindow
             Behandelaars.Clear()
 
             Dim objBehandelaar As Request.Behandelaar = Nothing
-            If CurrentOperator = 0 Then
+            If CurrentOperator = ENUM_Operator.Value_None Then
                 CurrentDeclarant = 0
                 strOperatorOpen = "Geopend door administrator"
                 OperatorDetails = " - administrator"
@@ -292,7 +292,7 @@ Partial Public Class MainWindow
             strSql = strSql & "AND Declarant.Profession_ID = DeclarantProfession.Profession_ID "
             strSql = strSql & "AND (((Declarant.Operator_ID = Operator.InvoicePrivateOnOperator_ID) AND Operator.InvoicePrivateOnOperator_ID <> 0) "
             strSql = strSql & "OR ((Declarant.Operator_ID = Operator.Operator_ID) AND Operator.InvoicePrivateOnOperator_ID = 0)) "
-            If SyteNo.ZorgMailSupportModule.CurrentOperator = 0 Then
+            If SyteNo.ZorgMailSupportModule.CurrentOperator = ENUM_Operator.Value_None Then
                 ' Administrator sessions list only operators with Card_ID 1 to 79 and Operator_ID
                 ' above 0. The placeholder with Operator_ID 0 is added first, so it stays at the
                 ' top of the combo boxes.
@@ -399,7 +399,7 @@ Partial Public Class MainWindow
                         Else
                             ' Both IDs become 0, yet the mailbox name and key are still read into
                             ' the entry.
-                            CurrentOperator = 0
+                            CurrentOperator = ENUM_Operator.Value_None
                             CurrentDeclarant = 0
 
                             If mobjOleDbDataReader("ZorgMail") IsNot Nothing Then
@@ -548,7 +548,7 @@ Partial Public Class MainWindow
                 ElseIf IsAdmin Then
                     ' The rows above set CurrentOperator to their own IDs; the session stays the
                     ' administrator's.
-                    CurrentOperator = 0
+                    CurrentOperator = ENUM_Operator.Value_None
                     CurrentDeclarant = 0
                     strOperatorOpen = "Geopend door administrator"
                     OperatorDetails = " - administrator"

@@ -20,11 +20,11 @@ Partial Public Class MainWindow
             ' M11 is the horizontal scale from device-independent units to pixels: 96 DPI gives
             ' 1.0, 144 DPI gives 1.5, 192 DPI gives 2.0. Only M11 decides the branch below; M22 is
             ' not tested.
-            Dim CompositionTarget As Matrix = source.CompositionTarget.TransformToDevice
+            Dim transformToDevice As Matrix = source.CompositionTarget.TransformToDevice
 
             ' The thresholds run from highest to lowest, so each scale lands in the first branch
             ' it reaches. A scale of 1.75, for example, gets the 1.5 sizes.
-            If CompositionTarget.M11 >= 2 Then
+            If transformToDevice.M11 >= 2 Then
                 m_strExtraSmallImageSource = "32"
                 m_strExtraSmallImageSource_Datepicker = "32"
                 m_strSmallImageSource = "48"
@@ -33,14 +33,14 @@ Partial Public Class MainWindow
                 ' IsHighDPI is only ever set to True here and at 1.5. This method never sets it to
                 ' False, so below 1.5 it keeps its earlier value.
                 IsHighDPI = True
-            ElseIf CompositionTarget.M11 >= 1.5 Then
+            ElseIf transformToDevice.M11 >= 1.5 Then
                 m_strExtraSmallImageSource = "16"
                 m_strExtraSmallImageSource_Datepicker = "24"
                 m_strSmallImageSource = "32"
                 m_strLargeImageSource = "48"
                 m_strExtraLargeImageSource = "64"
                 IsHighDPI = True
-            ElseIf CompositionTarget.M11 >= 1.25 Then
+            ElseIf transformToDevice.M11 >= 1.25 Then
                 m_strExtraSmallImageSource = "16"
                 m_strExtraSmallImageSource_Datepicker = "20"
                 m_strSmallImageSource = "48"
